@@ -1,0 +1,17 @@
+Imports System.IO
+Public Class Files_Control
+    ''' <summary>
+    ''' Length in bytes; -1 when the file is absent, -2 when the check itself throws.
+    ''' </summary>
+    Public Shared Function GetFileSize(ByVal FileFullPath As String) As Long
+        Try
+            If IO.File.Exists(FileFullPath) Then
+                Dim objfile As New FileInfo(FileFullPath)
+                Return objfile.Length
+            End If
+            Return -1
+        Catch ex As Exception
+            Return -2
+        End Try
+    End Function
+End Class
