@@ -59,7 +59,7 @@ Public Class Connection_Control
     ''' These paths are built when the instance is created, so TempDir must be set before New.
     ''' </summary>
     Private OutPutFileName As String = TempDir + "quavitor\DdeOutPut{0}.txt"
-    Private CloseConnectionFileName As String = TempDir + "quavitor\haltrans.txt"
+    Private CloseConnectionFileName As String = TempDir + "quavitor/haltrans.txt"
     Private fs As FileStream
     Private sr As StreamReader
     Private NeededUpdateList As New List(Of String)

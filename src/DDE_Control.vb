@@ -610,7 +610,7 @@ Friend Class DDE_Control
                     Dim hAppName As IntPtr = 0
                     hDdeDataHandle = DdeClientTransaction(XTYP_POKE, hAppName, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, Me.TimeOutAdvice, pdwResult)
                 Else
-                    hDdeDataHandle = DdeClientTransaction(Nothing, _
+                    hDdeDataHandle = DdeClientTransaction(IntPtr.Zero, _
                     0, _
                     g_hDDEConv, _
                     hItem, _
@@ -653,7 +653,7 @@ Friend Class DDE_Control
             Dim hDdeDataHandle As IntPtr
             Dim pdwResult As Integer
             If g_hDDEConv <> 0 Then
-                hDdeDataHandle = DdeClientTransaction(Nothing, _
+                hDdeDataHandle = DdeClientTransaction(IntPtr.Zero, _
                     0, _
                     g_hDDEConv, _
                     hItem, _
