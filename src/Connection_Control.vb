@@ -603,9 +603,9 @@ Public Class Connection_Control
     Public Sub ClearAllOutPutFile()
         Dim dirsplit() As String = OutPutFileName.Split("\")
 
-        ' The first path segment is used as the folder and the second as the file pattern, with
+        ' The segments before the last one are the folder and the last is the file pattern, with
         ' {0} turned into * so every numbered output file matches.
-        For Each outPutFiles In Directory.GetFiles(dirsplit(0), dirsplit(1).Replace("{0}", "*"))
+        For Each outPutFiles In Directory.GetFiles(String.Join("\", dirsplit, 0, dirsplit.Length - 1), dirsplit(dirsplit.Length - 1).Replace("{0}", "*"))
             File.Delete(outPutFiles)
         Next
     End Sub

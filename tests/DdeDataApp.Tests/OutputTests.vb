@@ -12,6 +12,16 @@ Public Class OutputTests
         Assert.AreEqual({"1,-99,Cannaot Init2,#"}, TestFolder.Output())
         Assert.IsFalse(File.Exists(TestFolder.Root & "quavitor/DdeOutPut3.txt"))
         Assert.IsFalse(File.Exists(TestFolder.Root & "quavitor/haltrans.txt"))
+        ' A working folder given with backslashes, as on Windows.
+        Directory.CreateDirectory(TestFolder.Root & "work/quavitor")
+        File.WriteAllText(TestFolder.Root & "work/quavitor/DdeOutPut3.txt", "")
+        Connection_Control.TempDir = TestFolder.Root & "work\"
+        Try
+            Call New Connection_Control(Connection_Control.ConnectType.Auto).ClearAllOutPutFile()
+        Finally
+            Connection_Control.TempDir = TestFolder.Root
+        End Try
+        Assert.IsFalse(File.Exists(TestFolder.Root & "work/quavitor/DdeOutPut3.txt"))
     End Sub
 
     <Test>
