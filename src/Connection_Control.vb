@@ -262,6 +262,9 @@ Public Class Connection_Control
                 Hot_DDE.Dispose()
 
             End If
+        ElseIf Not wf Is Nothing Then
+            ' With no hot link, as in OnlySnapshot and Terminal_API, the writer is closed here.
+            wf.Close()
         End If
         If Cold_DDE IsNot Nothing Then
             Cold_DDE.Dispose()

@@ -54,6 +54,8 @@ Public Class DdeTests
         Thread.Sleep(1500)
         Connection.close()
         Assert.AreEqual({"2,USD,3.5", "99,Finish SnapShot"}, TestFolder.Records())
+        ' close released the output file.
+        File.Open(TestFolder.Root & "quavitor/DdeOutPut0.txt", FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
     End Sub
 
     <Test>
