@@ -232,6 +232,8 @@ Public Class Connection_Control
             RaiseEvent ConnectionStatusChanged(ConnectStatus.RunSnapShot)
             Return True
         Catch ex As Exception
+            RaiseEvent ConnectionStatusChanged(ConnectStatus.errSnapShot)
+            Log_Control.Write2Log("Connection_Control StartTerminalConnection ERR :  " + ex.Message + " Place : " + ex.StackTrace, True, True)
             Return False
         End Try
     End Function

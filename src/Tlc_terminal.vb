@@ -160,7 +160,7 @@ Friend Class Tlc_terminal
         Catch ex As Exception
             Msg2Clint(" תוכנת מסחר - טריידפלוס", "אנא בדוק הגדרות תקשורת")
 
-            Exit Sub
+            Throw
         End Try
     End Sub
     Public Function FindInDict(ByVal BondsListDic As Dictionary(Of String, Connection_Control.ConnectDataType), ByVal criteria As Connection_Control.ConnectDataType) As List(Of String)
@@ -188,6 +188,8 @@ Friend Class Tlc_terminal
             System.Threading.Thread.Sleep(1000)
         Catch ex As Exception
             Msg2Clint(" תוכנת מסחר - טריידפלוס", "אנא בדוק הגדרות תקשורת")
+            Log_Control.Write2Log("Tlc AddBookBluks ERR : " & ex.Message & " Place :" & ex.StackTrace)
+            Return False
         End Try
 
         Return True

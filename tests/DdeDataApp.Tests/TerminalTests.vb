@@ -12,6 +12,9 @@ Public Class TerminalTests
         Connection.StartConnection()
         Connection.close()
         Assert.AreEqual({"-99,Cannaot Init1"}, TestFolder.Records())
+        Dim Terminal As New Tlc_terminal
+        Assert.IsFalse(Terminal.Tlc_Init())
+        Assert.IsFalse(Terminal.AddBookBluks(New List(Of String) From {"--Books--", "S|1"}))
     End Sub
 
     <Test>
@@ -39,6 +42,13 @@ Public Class TerminalTests
             Assert.Contains("-1,00000002", Records)
             Assert.Greater(Records.IndexOf("6,00009001,b1"), Records.IndexOf("99,Finish SnapShot"))
             Assert.IsFalse(Records.Exists(Function(Record) Record.Contains("7777")))
+            ' A list file missing when the terminal is reached.
+            File.Delete(TestFolder.Root & "quavitor/DdeFields.csv")
+            Dim Statuses As New List(Of Connection_Control.ConnectStatus)
+            Connection = New Connection_Control(Connection_Control.ConnectType.Terminal_API)
+            AddHandler Connection.ConnectionStatusChanged, Sub(Status) Statuses.Add(Status)
+            Connection.StartConnection()
+            Assert.AreEqual(Connection_Control.ConnectStatus.errSnapShot, Statuses.Last())
         Finally
             Terminal.Kill()
             Terminal.WaitForExit()
