@@ -530,8 +530,8 @@ Friend Class DDE_Control
     'Make a request for the value of a specific item.
     Friend Function DDE_Request(ByVal item As String) As String
         Try
-            ' Request data is decoded with code page 1255, while advise data in DDECallback is
-            ' decoded as ASCII. Replace removes only CR LF pairs, not a lone CR or LF.
+            ' Request data is decoded with code page 1255, as advise data in DDECallback is.
+            ' Replace removes only CR LF pairs, not a lone CR or LF.
             Return System.Text.Encoding.GetEncoding(1255).GetString(myRequest(item, CF_TEXT)).Trim.Replace(vbNewLine, "")
         Catch exp As Exception
             Write2Log("iDDE myRequest1 Err : " & exp.Message, True, True)
@@ -763,8 +763,8 @@ Friend Class DDE_Control
                                 Dim pData() As Byte
                                 ReDim pData(0 To dwSize - 1)
                                 dwSize = DdeGetData(hData, pData, pData.Length, 0)
-                                ' ASCII decoding maps every byte above 127 to "?".
-                                Dim strCallback As String = System.Text.Encoding.ASCII.GetString(pData)
+                                ' Decoded with code page 1255, as DDE_Request decodes requests.
+                                Dim strCallback As String = System.Text.Encoding.GetEncoding(1255).GetString(pData)
                                 pData = Nothing
                                 ' Only an exact repeat of the previous item and value pair is
                                 ' suppressed, so alternating items are all raised. Item and value

@@ -5,7 +5,7 @@ Imports NUnit.Framework
 ''' <summary>DDE jobs, served by the stand-in libuser32.so from the file DDE_SERVER_FILE names.</summary>
 Public Class DdeTests
     Private Shared Sub Serve(ParamArray Lines() As String)
-        File.WriteAllLines(TestFolder.Root & "server.txt", Lines)
+        File.WriteAllLines(TestFolder.Root & "server.txt", Lines, System.Text.Encoding.GetEncoding(1255))
         Environment.SetEnvironmentVariable("DDE_SERVER_FILE", TestFolder.Root & "server.txt")
     End Sub
 
@@ -39,10 +39,10 @@ Public Class DdeTests
         TestFolder.Prepare({"1234_A", "--Convs--", "USD"}, {"Bid", "Ask"})
         Serve("Megama|tbl", "1234_A|t1", "USD|3.5", "1234Bid|10", "1234Ask|11")
         Dim Connection As Connection_Control = Start(Connection_Control.ConnectType.Megama)
-        Serve("Megama|tbl", "1234_A|t2", "USD|3.6", "1234Bid|12", "1234Ask|11")
+        Serve("Megama|tbl", "1234_A|t2", "USD|3.6₪", "1234Bid|12", "1234Ask|11")
         Thread.Sleep(1500)
         Connection.close()
-        CollectionAssert.AreEquivalent({"1,1234,10,11", "2,USD,3.5", "99,Finish SnapShot", "1,1234,12,11", "2,USD,3.6"}, TestFolder.Records())
+        CollectionAssert.AreEquivalent({"1,1234,10,11", "2,USD,3.5", "99,Finish SnapShot", "1,1234,12,11", "2,USD,3.6₪"}, TestFolder.Records())
     End Sub
 
     <Test>
