@@ -326,12 +326,12 @@ Friend Class DDE_Control
     End Sub
 
     ''' <summary>
-    ''' Uninitialization happens only when connected and the disconnect succeeds. After a failed
-    ''' connect the DDEML instance stays initialized.
+    ''' Uninitialization happens after a failed connect, or when connected and the disconnect
+    ''' succeeds.
     ''' </summary>
     Public Sub Dispose()
         'If DDE is on then Disconnect
-        If IsConnected = True AndAlso
+        If IsConnected = False OrElse
         DDE_Disconnect() = True Then
             DDE_Uninit()
         End If
@@ -425,8 +425,8 @@ Friend Class DDE_Control
             Dim lReturn As Boolean = True
             If g_lInstID <> 0 Then
                 lReturn = DdeUninitialize(g_lInstID)
-                DCB = Nothing
                 If lReturn = True Then
+                    DCB = Nothing
                     LastMsg = "DDE_Uninit() uninitialize success." & vbNewLine
                     g_lInstID = 0
                     DDE_FreeStringHandles()
@@ -608,7 +608,7 @@ Friend Class DDE_Control
             If g_hDDEConv <> 0 Then
                 If OnlyRead = True Then
                     Dim hAppName As IntPtr = 0
-                    hDdeDataHandle = DdeClientTransaction(XTYP_POKE, hAppName, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, Me.TimeOutAdvice, pdwResult)
+                    hDdeDataHandle = DdeClientTransaction(hAppName, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, Me.TimeOutAdvice, pdwResult)
                 Else
                     hDdeDataHandle = DdeClientTransaction(IntPtr.Zero, _
                     0, _
@@ -669,6 +669,7 @@ Friend Class DDE_Control
                 Else
                     'error stopping Advise
                     LastMsg = "DDE_StopAdvise() advise stop failure." & vbNewLine
+                    DdeFreeStringHandle(g_lInstID, hItem)
                     ' Caught below, where only the failure counter is updated. This message is not
                     ' logged.
                     Throw New Exception(Me.ReturnLastError)
@@ -781,6 +782,7 @@ Friend Class DDE_Control
                                 Write2Log("DDECallback XTYP_ADVDATA Err : " & exp.Message & " | Place : " & exp.StackTrace, True, True)
                             End Try
                         End SyncLock
+                        Return DDE_FACK
                     End If
 
 
