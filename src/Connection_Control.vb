@@ -413,7 +413,7 @@ Public Class Connection_Control
         BondLine = BondLine.Replace(System.Environment.NewLine, "")
         If BondLine.Length > 0 AndAlso Not BondLine.Contains("ERROR") Then
             ' A good line reads like "1,12345,v1,v2", and a failed one is "-1,12345".
-            returnVal = CInt(1) & "," & bondNumber & "," & BondLine
+            returnVal = CStr(ConnectDataType.Bond) & "," & bondNumber & "," & BondLine
             iGetgoodData += 1
             iGoodDataChecked += 1
             ' The bad counter resets only after 11 good reads in a row, because any bad read

@@ -399,9 +399,9 @@ Friend Class DDE_Control
             ' A nonzero instance ID means this object is already initialized, so a second call
             ' does nothing.
             If g_lInstID = 0 Then
-                ' DdeInitialize returns 0 on success and fills g_lInstID. APPCMD_CLIENTONLY keeps
-                ' this instance from acting as a server.
-                If DdeInitialize(g_lInstID, DCB, APPCMD_CLIENTONLY Or MF_SENDMSGS Or MF_POSTMSGS, 0) <> 0 Then
+                ' DdeInitialize returns DMLERR_NO_ERROR on success and fills g_lInstID.
+                ' APPCMD_CLIENTONLY keeps this instance from acting as a server.
+                If DdeInitialize(g_lInstID, DCB, APPCMD_CLIENTONLY Or MF_SENDMSGS Or MF_POSTMSGS, 0) <> DMLERR_NO_ERROR Then
                     LastMsg = "DDE_Init() initialize failure." & vbNewLine
                     Write2Log("DDE_Init ERR : " & ReturnLastError, True, True)
                     Return False

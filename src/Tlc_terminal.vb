@@ -203,8 +203,7 @@ Friend Class Tlc_terminal
 
     Public Function StopConnection() As Boolean
         Try
-            ' Same value as Commands.UnsubscribeAll.
-            BizTerminalCon.Send("X")
+            BizTerminalCon.Send(Commands.UnsubscribeAll)
         Catch ex As Exception
             Log_Control.Write2Log("Tlc StopConnection ERR : " & ex.Message & " Place :" & ex.StackTrace)
         End Try
