@@ -564,10 +564,10 @@ Public Class Connection_Control
             ' Bizportal and Terminal item names are field then item, and other sources are item
             ' then field.
             If iConnectionType = ConnectType.Bizportal OrElse iConnectionType = ConnectType.Terminal Then
-                ItemName = CStr(FieldsList.Item(j)) + shortItem
+                ItemName = FieldsList.Item(j) + shortItem
             Else
 
-                ItemName = shortItem + CStr(FieldsList.Item(j))
+                ItemName = shortItem + FieldsList.Item(j)
             End If
             Dim val As String
             If NeedAdvise Then

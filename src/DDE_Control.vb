@@ -607,8 +607,7 @@ Friend Class DDE_Control
             ' call returns False.
             If g_hDDEConv <> 0 Then
                 If OnlyRead = True Then
-                    Dim hAppName As IntPtr = 0
-                    hDdeDataHandle = DdeClientTransaction(hAppName, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, Me.TimeOutAdvice, pdwResult)
+                    hDdeDataHandle = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, Me.TimeOutAdvice, pdwResult)
                 Else
                     hDdeDataHandle = DdeClientTransaction(IntPtr.Zero, _
                     0, _
@@ -758,7 +757,7 @@ Friend Class DDE_Control
                                 ' Item names longer than 254 characters are cut off, because the
                                 ' capacity passed includes the terminating null.
                                 Dim item As New System.Text.StringBuilder(255)
-                                Dim itemsize As Integer = DdeQueryString(g_lInstID, hsz2, item, item.Capacity, CP_WINANSI)
+                                DdeQueryString(g_lInstID, hsz2, item, item.Capacity, CP_WINANSI)
                                 Dim Itemstr As String = item.ToString
                                 Dim dwSize As Integer = DdeGetData(hData, Nothing, 0, 0)
                                 Dim pData() As Byte

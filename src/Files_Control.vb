@@ -6,8 +6,7 @@ Public Class Files_Control
     Public Shared Function GetFileSize(ByVal FileFullPath As String) As Long
         Try
             If IO.File.Exists(FileFullPath) Then
-                Dim objfile As New FileInfo(FileFullPath)
-                Return objfile.Length
+                Return New FileInfo(FileFullPath).Length
             End If
             Return -1
         Catch ex As Exception

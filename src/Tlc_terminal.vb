@@ -18,7 +18,7 @@ Friend Class Tlc_terminal
         Public Const PaperIdPos As Integer = 0
         Public Const DataPos As Integer = 1
     End Structure
-    Private Shared charSeparators As Char() = {CChar("#")}
+    Private Shared charSeparators As Char() = {"#"c}
 
     Friend Event Advise(ByVal Item As String, ByVal Value As String)
     Friend Event EndSnapShot()
@@ -212,10 +212,8 @@ Friend Class Tlc_terminal
 
 
     Public Sub DisconnectData(ByVal topicId As Integer)
-        Dim Cmd As String
         ' Topic 42 gives "U|42".
-        Cmd = Commands.Unsubscribe & "|" & topicId.ToString
-        BizTerminalCon.Send(Cmd)
+        BizTerminalCon.Send(Commands.Unsubscribe & "|" & topicId.ToString)
 
     End Sub
 
