@@ -11,7 +11,7 @@ Imports Client
 
 Public Class Connection_Control
 #Region "Variables"
-    Dim LastTimeWrite2File As DateTime = Now
+    Dim LastTimedFlush As DateTime = Now
     Private WithEvents Hot_DDE As DDE_Control
     Private WithEvents Cold_DDE As DDE_Control
     Private WithEvents Terminal As Tlc_terminal
@@ -620,7 +620,7 @@ Public Class Connection_Control
             File.Delete(FileName)
         End If
     End Sub
-    Public Function write2File(ByVal LineStr As String, Optional ByVal FlashFile As Boolean = False) As Boolean
+    Public Function write2File(ByVal LineStr As String, Optional ByVal FlushFile As Boolean = False) As Boolean
         ' BaseStream is Nothing once the writer is closed, so a write after close reopens the
         ' current file in append mode.
         If wf Is Nothing OrElse wf.BaseStream Is Nothing Then
@@ -631,11 +631,11 @@ Public Class Connection_Control
         ' The literal "Error" is never written and returns False. Every other line is written as
         ' "index,text,#".
         If LineStr <> "Error" Then
-            ' Flushes are forced at most about once a second, and always when the caller asks.
+            ' Flushes are forced about every two seconds, and always when the caller asks.
             ' Lines in between may stay buffered.
-            If DateDiff(DateInterval.Second, LastTimeWrite2File, Now) > 1 Then
-                LastTimeWrite2File = Now
-                FlashFile = True
+            If DateDiff(DateInterval.Second, LastTimedFlush, Now) > 1 Then
+                LastTimedFlush = Now
+                FlushFile = True
             End If
             Dim Lstr = LineIndex & "," & LineStr & ",#"
             LineIndex += 1
@@ -652,7 +652,7 @@ Public Class Connection_Control
                 ClearCurrectOutPutFile()
                 wf = New StreamWriter(OutPutFileName.Replace("{0}", FileIndex), True)
             Else
-                If FlashFile Then
+                If FlushFile Then
                     wf.Flush()
                 End If
 

@@ -142,16 +142,16 @@ Friend Class Tlc_terminal
     Private Sub NewServertConnectedCallBack(ByVal message As String)
     End Sub
 
-    Friend Sub ConnectList2Terminal(ByVal BondsListDic As List(Of String))
+    Friend Sub ConnectList2Terminal(ByVal FieldsList As List(Of String))
         Try
 
             ' Entries before "--Books--" are sent as they are. Other lines starting with "--" are
             ' skipped as markers.
-            For Each cList As String In BondsListDic
-                If cList.StartsWith("--") Then
-                    If cList = "--Books--" Then Exit For
+            For Each cField As String In FieldsList
+                If cField.StartsWith("--") Then
+                    If cField = "--Books--" Then Exit For
                 Else
-                    BizTerminalCon.Send(cList)
+                    BizTerminalCon.Send(cField)
 
                 End If
             Next
@@ -172,17 +172,17 @@ Friend Class Tlc_terminal
         Return criteriaResults
     End Function
 
-    Public Function AddBookBluks(ByVal BondsListDic As List(Of String)) As Boolean
+    Public Function AddBookBluks(ByVal FieldsList As List(Of String)) As Boolean
 
         Try
-            Dim MilinLine As Boolean = False
+            Dim InBooksSection As Boolean = False
             ' Only entries after the "--Books--" marker are sent, the other half of what
             ' ConnectList2Terminal sends.
-            For Each cBondKey As String In BondsListDic
-                If cBondKey = "--Books--" Then
-                    MilinLine = True
-                ElseIf MilinLine Then
-                    BizTerminalCon.Send(cBondKey)
+            For Each cField As String In FieldsList
+                If cField = "--Books--" Then
+                    InBooksSection = True
+                ElseIf InBooksSection Then
+                    BizTerminalCon.Send(cField)
                 End If
             Next
             System.Threading.Thread.Sleep(1000)
