@@ -605,11 +605,9 @@ Friend Class DDE_Control
             Dim pdwResult As Integer
             ' Without a conversation no transaction is sent, so hDdeDataHandle stays zero and the
             ' call returns False.
+            ' OnlyRead makes no difference here: every advise start passes no data.
             If g_hDDEConv <> 0 Then
-                If OnlyRead = True Then
-                    hDdeDataHandle = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, Me.TimeOutAdvice, pdwResult)
-                Else
-                    hDdeDataHandle = DdeClientTransaction(IntPtr.Zero, _
+                hDdeDataHandle = DdeClientTransaction(IntPtr.Zero, _
                     0, _
                     g_hDDEConv, _
                     hItem, _
@@ -617,7 +615,6 @@ Friend Class DDE_Control
                     XTYP_ADVSTART, _
                     Me.TimeOutAdvice, _
                     pdwResult)
-                End If
                 If hDdeDataHandle <> 0 Then
                     'start Advise successfully
                     LastMsg = "DDE_StartAdvise() advise start success." & vbNewLine
